@@ -79,7 +79,7 @@ Public Class HotkeyManager
 
         Public Sub New(callback As Action(Of Integer))
             _callback = callback
-            CreateHandle(New CreateParams())
+            CreateHandle(New CreateParams() With {.Caption = ""})
         End Sub
 
         Protected Overrides Sub WndProc(ByRef m As Message)
