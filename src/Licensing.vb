@@ -10,7 +10,7 @@ Imports Microsoft.Win32
 ''' </summary>
 Public Class Licensing
 
-    Public Const TrialDays As Integer = 30
+    Private Const TrialDays As Integer = 30
 
     Private Const RegistryPath As String = "Software\BrineLor"
     Private Const TrialStartValue As String = "TrialStart"

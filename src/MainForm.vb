@@ -190,7 +190,7 @@ Public Class MainForm
         lstProfiles.Items.Clear()
         For Each p In _manager.Profiles
             Dim status = If(p.Id = _manager.ActiveProfileId, "Active",
-                            If(p.LastUsed = Nothing, "Never used", "Used " & p.LastUsed.ToString("g")))
+                            If(p.LastUsed = Nothing, "Never used", p.LastUsed.ToString("g")))
             Dim item = lstProfiles.Items.Add(p.Name)
             item.SubItems.Add(status)
             item.Tag = p

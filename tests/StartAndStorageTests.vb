@@ -77,7 +77,7 @@ Public Class StartAndStorageTests
         manager.Save()
         Using form = StartProgram()
             Dim rows = form.lstProfiles.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text & ": " & i.SubItems(1).Text)
-            Assert.Equal({"Work: Active", "Home: Never used", "Travel: Used " & New Date(2026, 3, 4, 5, 6, 0).ToString("g")}, rows)
+            Assert.Equal({"Work: Active", "Home: Never used", "Travel: " & New Date(2026, 3, 4, 5, 6, 0).ToString("g")}, rows)
             Assert.Contains("30 day(s) left", form.lblTrial.Text)
         End Using
     End Sub
