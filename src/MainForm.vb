@@ -15,7 +15,7 @@ Public Class MainForm
     Private Const PickerHotkeyId As String = ""
 
     Private ReadOnly _manager As ProfileManager
-    Private ReadOnly _settings As AppSettings
+    Private _settings As AppSettings
     Private ReadOnly _hotkeys As HotkeyManager
     Private ReadOnly _watcher As VirtualDesktopWatcher
     Private ReadOnly _preview As New ProfilePreviewForm()
@@ -169,6 +169,9 @@ Public Class MainForm
         trayMenu = New ContextMenuStrip With {.Renderer = New ThemedToolStripRenderer()}
         AddHandler trayMenu.Opening, AddressOf OnTrayMenuOpening
         AddHandler trayMenu.Closed, Sub() _preview.Hide()
+        ' Mono places the strip by the size it has before Opening fills it; filled now, the first
+        ' opening is placed like the later ones.
+        OnTrayMenuOpening(trayMenu, New CancelEventArgs())
         trayIcon = New NotifyIcon With {.Icon = Icon, .Text = "BrineLor", .ContextMenuStrip = trayMenu, .Visible = True}
         AddHandler trayIcon.DoubleClick, AddressOf OnTrayDoubleClick
         AddHandler trayIcon.MouseMove, AddressOf OnTrayMouseMove
@@ -419,7 +422,12 @@ Public Class MainForm
     Private Sub ShowSettings()
         Using dlg As New SettingsForm(_manager, _settings)
             ' Centred on the manager when it shows; from the tray it has no owner.
-            If dlg.ShowDialog(If(Visible, Me, Nothing)) <> DialogResult.OK Then Return
+            ' It writes captured hotkeys into the settings it is given, so after a Cancel the
+            ' running settings go back to what was saved.
+            If dlg.ShowDialog(If(Visible, Me, Nothing)) <> DialogResult.OK Then
+                _settings = AppSettings.Load()
+                Return
+            End If
         End Using
         RegisterHotkeys()
         If _settings.AutoSwitchOnVirtualDesktop Then _watcher.Start() Else _watcher.Stop()
@@ -452,11 +460,13 @@ Public Class MainForm
 
     ''' <summary>
     ''' The profile named like the new desktop, ignoring case, is applied as AutoSwitchMode says,
-    ''' without the question. No such profile, or the active one: nothing happens.
+    ''' without the question. No such profile: nothing happens. Its wallpapers alone are applied
+    ''' even when it is the active one, since the desktop left may have shown another's; a full
+    ''' switch to the active one does nothing.
     ''' </summary>
     Private Sub OnDesktopChanged(desktopId As Guid, desktopName As String)
         Dim p = _manager.FindByName(desktopName)
-        If p Is Nothing OrElse p.Id = _manager.ActiveProfileId Then Return
+        If p Is Nothing Then Return
         If _settings.AutoSwitchMode = VirtualDesktopAutoSwitchMode.FullProfile Then
             SwitchToProfile(p, False)
         ElseIf Not TrialRefused() Then

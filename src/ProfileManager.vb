@@ -68,7 +68,11 @@ Public Class ProfileManager
         Dim p As New Profile With {.Name = name}
         Directory.CreateDirectory(p.FolderPath)
         Profiles.Add(p)
-        If String.IsNullOrEmpty(ActiveProfileId) Then ActiveProfileId = p.Id
+        ' Taking over the desktop is the new profile's first use, as for a switch's target.
+        If String.IsNullOrEmpty(ActiveProfileId) Then
+            ActiveProfileId = p.Id
+            p.LastUsed = DateTime.Now
+        End If
         Save()
         Return p
     End Function

@@ -21,6 +21,7 @@ Public Class ManagerTests
             Assert.Equal(DesktopWallpaperApi.WallpaperPosition.Center, work.WallpaperPosition)
             ' The first profile takes over the desktop; the next one starts with a folder of its own.
             Assert.Equal(work.Id, saved.ActiveProfileId)
+            Assert.NotEqual(Nothing, work.LastUsed)
             Dim second = saved.Profiles(1)
             Assert.True(Directory.Exists(second.FolderPath))
 

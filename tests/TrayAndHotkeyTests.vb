@@ -41,9 +41,41 @@ Public Class TrayAndHotkeyTests
                              .Modifiers = HotkeyManager.MOD_CONTROL Or HotkeyManager.MOD_SHIFT, .KeyCode = Keys.K}
                      End Sub)
         Using form = StartProgram()
+            ' Delete in the grid drops Home's hotkey; Cancel must take that back, so the next OK
+            ' keeps the hotkey as saved.
+            InSettings(form, Sub(dlg)
+                                 Dim grid = dlg.Controls.OfType(Of DataGridView)().Single()
+                                 grid.CurrentCell = grid.Rows(1).Cells(0)
+                                 grid.Focus()
+                                 Process.Start("xdotool", "key Delete").WaitForExit()
+                                 Assert.True(PumpUntil(Function() CStr(grid.Rows(1).Cells(1).Value) = "(none)"))
+                                 ClickButton(dlg, "Cancel")
+                             End Sub)
+            InSettings(form, Sub(dlg) ClickButton(dlg, "OK"))
             Process.Start("xdotool", "key ctrl+shift+k").WaitForExit()
             Assert.True(PumpUntil(Function() ActiveName() = "Home"))
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Opens Settings from the manager and hands the dialog to use once it shows.
+    ''' </summary>
+    Private Shared Sub InSettings(form As MainForm, use As Action(Of SettingsForm))
+        Using timer As New Timer With {.Interval = 200}
+            AddHandler timer.Tick,
+                Sub()
+                    Dim dlg = Application.OpenForms.OfType(Of SettingsForm)().FirstOrDefault(Function(f) f.Visible)
+                    If dlg Is Nothing Then Return
+                    timer.Stop()
+                    use(dlg)
+                End Sub
+            timer.Start()
+            form.btnSettings.PerformClick()
+        End Using
+    End Sub
+
+    Private Shared Sub ClickButton(dlg As Form, text As String)
+        dlg.Controls.OfType(Of FlatButton)().Single(Function(b) b.Text = text).PerformClick()
     End Sub
 
     <Fact>

@@ -34,6 +34,9 @@ Public Class VirtualDesktopTests
             Assert.True(PumpUntil(Function() Wallpapers().SequenceEqual({homeImage})))
             Assert.Equal({"work.txt"}, DesktopEntries())
             Assert.Equal("Work", ActiveName())
+            ' The active profile's desktop gets its own wallpapers back.
+            SetVirtualDesktop("Work")
+            Assert.True(PumpUntil(Function() Wallpapers().SequenceEqual({_manager.FindByName("Work").GetRepresentativeWallpaper()})))
         End Using
     End Sub
 
