@@ -122,9 +122,12 @@ Public Class MonitorWallpaperRow
             Return
         End If
         Try
-            ' Load without locking the file.
+            ' Load without locking the file. The copy into a new Bitmap is needed because an image
+            ' from a stream needs that stream for its whole life.
             Using fs As New FileStream(_wallpaperPath, FileMode.Open, FileAccess.Read)
-                _thumb.Image = Image.FromStream(fs)
+                Using img = Image.FromStream(fs)
+                    _thumb.Image = New Bitmap(img)
+                End Using
             End Using
         Catch
             _thumb.Invalidate()

@@ -6,10 +6,13 @@
 #include <X11/extensions/Xinerama.h>
 #include "wallstore.h"
 
-/* Device paths shaped like Windows' MONITORID strings, one per X screen, in Xinerama's order. */
+/* Device paths shaped like Windows' MONITORID strings, one per X screen, in Xinerama's order.
+   The connection stays open for the process: the X server refuses some of a quick run of new
+   connections, and each call here would otherwise open one. */
 int ws_monitors(ws_monitor *out)
 {
-    Display *dpy = XOpenDisplay(NULL);
+    static Display *dpy;
+    if (!dpy) dpy = XOpenDisplay(NULL);
     if (!dpy) return 0;
     int n = 0, count = 0;
     XineramaScreenInfo *screens = XineramaIsActive(dpy) ? XineramaQueryScreens(dpy, &n) : NULL;
@@ -30,7 +33,6 @@ int ws_monitors(ws_monitor *out)
         out[0].bottom = DisplayHeight(dpy, s);
         count = 1;
     }
-    XCloseDisplay(dpy);
     return count;
 }
 
