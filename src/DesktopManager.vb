@@ -12,10 +12,10 @@ Public Class HotkeyBinding
         ' A zero key shows "(none)" even when modifiers are set.
         If KeyCode = 0 Then Return "(none)"
         Dim parts As New List(Of String)
-        If (Modifiers And 2) <> 0 Then parts.Add("Ctrl")
-        If (Modifiers And 1) <> 0 Then parts.Add("Alt")
-        If (Modifiers And 4) <> 0 Then parts.Add("Shift")
-        If (Modifiers And 8) <> 0 Then parts.Add("Win")
+        If (Modifiers And HotkeyManager.MOD_CONTROL) <> 0 Then parts.Add("Ctrl")
+        If (Modifiers And HotkeyManager.MOD_ALT) <> 0 Then parts.Add("Alt")
+        If (Modifiers And HotkeyManager.MOD_SHIFT) <> 0 Then parts.Add("Shift")
+        If (Modifiers And HotkeyManager.MOD_WIN) <> 0 Then parts.Add("Win")
         parts.Add(CType(KeyCode, Windows.Forms.Keys).ToString())
         Return String.Join("+", parts)
     End Function
