@@ -15,7 +15,7 @@ Public Class MonitorWallpaperRow
     Private ReadOnly _monitorLabel As String
     Private _wallpaperPath As String = ""
 
-    Private ReadOnly _labelText As Label
+    Private ReadOnly _titleLabel As Label
     Private ReadOnly _thumb As PictureBox
     Private ReadOnly _browseBtn As FlatButton
     Private ReadOnly _captureBtn As FlatButton
@@ -48,7 +48,7 @@ Public Class MonitorWallpaperRow
         AddHandler _thumb.Paint, AddressOf OnThumbPaint
         Me.Controls.Add(_thumb)
 
-        _labelText = New Label() With {
+        _titleLabel = New Label() With {
             .AutoSize = False,
             .Left = 120,
             .Top = 8,
@@ -57,7 +57,7 @@ Public Class MonitorWallpaperRow
             .Font = New Font("Segoe UI Semibold", 9.0!),
             .Text = _monitorLabel
         }
-        Me.Controls.Add(_labelText)
+        Me.Controls.Add(_titleLabel)
 
         _pathLabel = New Label() With {
             .AutoSize = False,
@@ -200,8 +200,8 @@ Public Class MonitorWallpaperRow
 
     Public Sub ApplyTheme()
         Me.BackColor = Theme.Current.Background
-        _labelText.BackColor = Theme.Current.Background
-        _labelText.ForeColor = Theme.Current.TextPrimary
+        _titleLabel.BackColor = Theme.Current.Background
+        _titleLabel.ForeColor = Theme.Current.TextPrimary
         _pathLabel.BackColor = Theme.Current.Background
         ' The label's colour depends on both the theme and whether a path is set, so it is
         ' recomputed here.

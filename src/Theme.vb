@@ -109,11 +109,11 @@ Public Class Theme
             ' There is no equality check, so every assignment raises ThemeChanged, even
             ' re-assigning the same theme.
             _current = value
-            RaiseEvent_Changed()
+            RaiseThemeChanged()
         End Set
     End Property
 
-    Private Shared Sub RaiseEvent_Changed()
+    Private Shared Sub RaiseThemeChanged()
         RaiseEvent ThemeChanged(Nothing, EventArgs.Empty)
     End Sub
 
