@@ -124,9 +124,7 @@ Public Class DesktopManager
     ''' <param name="waitForRestart">If True, wait for explorer.exe to restart before returning</param>
     Public Shared Sub RestartExplorer(Optional ByVal waitForRestart As Boolean = True)
         ' Kill all explorer processes and let Windows restart them
-        Dim processes = Process.GetProcessesByName("explorer")
-
-        For Each proc As Process In processes
+        For Each proc As Process In Process.GetProcessesByName("explorer")
             Try
                 proc.Kill()
                 proc.WaitForExit(3000)

@@ -175,10 +175,9 @@ Public Class FlatButton
                                         TextFormatFlags.VerticalCenter Or
                                         TextFormatFlags.NoPrefix Or
                                         TextFormatFlags.EndEllipsis
-        Dim rect As Rectangle = ClientRectangle
         ' NoPrefix draws an ampersand literally instead of as a mnemonic underline. EndEllipsis
         ' shortens text that does not fit.
-        TextRenderer.DrawText(g, Text, Font, rect, textColor, flags)
+        TextRenderer.DrawText(g, Text, Font, ClientRectangle, textColor, flags)
     End Sub
 
     Protected Overrides Sub OnPaintBackground(pevent As PaintEventArgs)

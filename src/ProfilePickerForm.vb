@@ -94,7 +94,7 @@ Public Class ProfilePickerForm
         ' At least one row of height is kept so the empty-state message has room. Example: 4
         ' profiles give 2 rows and a height of 48 + 48 + 400 + 16 + 32 = 544.
         Dim count = Math.Max(_profiles.Count, 1)
-        Dim rowCount = CInt(Math.Ceiling(count / CDbl(TilesPerRow)))
+        Dim rowCount = CInt(Math.Ceiling(count / TilesPerRow))
         Dim contentWidth = TilesPerRow * TileWidth + (TilesPerRow - 1) * TileGap + OuterPadding * 2
         Dim contentHeight = HeaderHeight + OuterPadding * 2 + (rowCount * TileHeight) + ((rowCount - 1) * TileGap) + FooterHeight
         ClientSize = New Size(contentWidth, contentHeight)
@@ -241,7 +241,7 @@ Public Class ProfilePickerForm
             Dim inset = CSng(borderWidth / 2)
             g.DrawRectangle(borderPen,
                             bounds.X + inset, bounds.Y + inset,
-                            CSng(bounds.Width - borderWidth), CSng(bounds.Height - borderWidth))
+                            bounds.Width - borderWidth, bounds.Height - borderWidth)
         End Using
 
         Dim pad = 8
@@ -258,7 +258,7 @@ Public Class ProfilePickerForm
 
         If tile.Image IsNot Nothing Then
             Dim srcImage = tile.Image
-            Dim ratio = CDbl(srcImage.Width) / srcImage.Height
+            Dim ratio = srcImage.Width / srcImage.Height
             Dim availW = thumbRect.Width
             Dim availH = thumbRect.Height
 

@@ -120,7 +120,7 @@ Public Class ProfilePreviewForm
             ' Fits the image inside the thumbnail area (264x140 at the default width) and
             ' keeps its aspect. Example: 480x270 gives height 148 at full width, which is too
             ' tall, so it becomes 249x140, centred 7 px in.
-            Dim ratio = CDbl(_previewImage.Width) / _previewImage.Height
+            Dim ratio = _previewImage.Width / _previewImage.Height
             Dim availW = thumbRect.Width
             Dim availH = thumbRect.Height
             Dim drawW = availW

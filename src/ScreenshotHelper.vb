@@ -80,7 +80,7 @@ Public NotInheritable Class ScreenshotHelper
 
             ' Width is always 480 and height keeps the monitor's aspect. Example: 1920x1080
             ' gives ratio 0.25 and a 480x270 thumbnail.
-            Dim ratio As Double = CDbl(ThumbnailWidth) / monitorBmp.Width
+            Dim ratio As Double = ThumbnailWidth / monitorBmp.Width
             Dim targetH As Integer = CInt(monitorBmp.Height * ratio)
             ' Bitmap needs a positive height, which rounding could drop to zero on an
             ' extremely wide monitor.
@@ -117,8 +117,7 @@ Public NotInheritable Class ScreenshotHelper
     End Sub
 
     Private Shared Function GetEncoder(format As ImageFormat) As ImageCodecInfo
-        Dim codecs = ImageCodecInfo.GetImageEncoders()
-        For Each codec In codecs
+        For Each codec In ImageCodecInfo.GetImageEncoders()
             If codec.FormatID = format.Guid Then Return codec
         Next
         Return Nothing
